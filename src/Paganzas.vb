@@ -983,7 +983,7 @@ Duplicado:
         Dim objServicio As New BD.ABD
         cnn = objServicio.Abrir
         da = New SqlDataAdapter
-        da = New SqlDataAdapter("SELECT CH.NUMCHEQUE, CH.CODBANCO, RTRIM(BA.NUMBANCO) AS NUMBANCO, " & _
+        da = New SqlDataAdapter("SELECT CH.NUMEROCHEQUE AS NUMCHEQUE, CH.CODBANCO, RTRIM(BA.NUMBANCO) AS NUMBANCO, " & _
                                 "RTRIM(BA.DESBANCO) AS DESBANCO, CH.CODMONEDA, RTRIM(MO.NUMMONEDA) AS NUMMONEDA, " & _
                                 "RTRIM(MO.DESMONEDA) AS DESMONEDA, CH.FECHAVCTO, CH.IMPORTE, CH.COTIZACION1, " & _
                                 "CH.COTIZACION2, CH.BENEFICIARIO, CH.CODTIPOPAGO FROM CHEQUEEMITIDO CH, BANCO BA, " & _
