@@ -272,10 +272,10 @@ Class Sesion
     'Un valor de parámetro RPC (TYPE_INFO y dato); un texto dd/mm/aaaa es esa fecha, como en un inicio de sesión en español.
     Private Shared Function Valor(ByVal d As Byte(), ByRef p As Integer) As Object
         Dim tipo = d(p)
-        If tipo = &HE7 Then
+        If tipo = &HE7 OrElse tipo = &H63 Then 'NVARCHAR (PLP si es de largo máximo) o NTEXT
             Dim texto As New MemoryStream
-            Dim plp = BitConverter.ToUInt16(d, p + 1) = &HFFFF
-            p += 8
+            Dim plp = tipo = &HE7 AndAlso BitConverter.ToUInt16(d, p + 1) = &HFFFF
+            p += If(tipo = &HE7, 8, 10)
             If plp Then
                 If BitConverter.ToUInt64(d, p) = UInt64.MaxValue Then p += 8 : Return DBNull.Value
                 p += 8
@@ -287,9 +287,9 @@ Class Sesion
                 End While
                 p += 4
             Else
-                Dim n = BitConverter.ToUInt16(d, p)
-                p += 2
-                If n = &HFFFF Then Return DBNull.Value
+                Dim n = If(tipo = &HE7, BitConverter.ToInt16(d, p), BitConverter.ToInt32(d, p))
+                p += If(tipo = &HE7, 2, 4)
+                If n = -1 Then Return DBNull.Value
                 texto.Write(d, p, n)
                 p += n
             End If
