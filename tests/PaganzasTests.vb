@@ -62,7 +62,8 @@ Public Class PaganzasTests
         For Each nombre In {"PAGANZAS", "FACTURAPAGOAFECTADA", "CHEQUEEMITIDO"}
             Assert.Equal(0L, Valor("SELECT COUNT(*) FROM " & nombre & " WHERE CODPAGANZAS = @p0", codigo))
         Next
-        Assert.Equal(CInt(SentAuditoria.eEstado.ANULADO), Valor("SELECT MAX(ESTADO) FROM AUDITORIA WHERE MODULO = @p0 AND IMPORTE = @p1", "Pagos a Proveedores", "1.500.000"))
+        Dim auditado = Ejecutar("SELECT SUCURSAL, DESCRIPCION, ESTADO FROM AUDITORIA WHERE MODULO = @p0 AND IMPORTE = @p1", "Pagos a Proveedores", "1.500.000").Rows(0)
+        Assert.Equal(New Object() {"CASA CENTRAL", "ORDEN DE PAGO Cliente = JUAN PEREZ", CInt(SentAuditoria.eEstado.ANULADO)}, auditado.ItemArray)
     End Sub
 
     'Aplicar el saldo abierto de un pago a las cuotas.
