@@ -17,6 +17,7 @@ End Module
 'Una conexión de un cliente, con su propia conexión a MariaDB.
 Class Sesion
     Private Shared ReadOnly Cabeza As New Regex("^\s*(?:DECLARE\s+@\w+\s+\w+(?:\s*\([\d\s,]*\))?(?:\s*,\s*@\w+\s+\w+(?:\s*\([\d\s,]*\))?)*|SET\s+(@\w+)\s*=\s*('[^']*'|[-\w.]+))", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly Convertir As New Regex("\bCONVERT\s*\(", RegexOptions.IgnoreCase)
     Private Shared ReadOnly Aislamientos As String() = {"READ COMMITTED", "READ UNCOMMITTED", "READ COMMITTED", "REPEATABLE READ", "SERIALIZABLE", "REPEATABLE READ"}
     Private Shared ReadOnly Intercalacion As Byte() = {9, 4, &HD0, 0, &H34}
     Private Shared ultimaTransaccion As Long
@@ -329,7 +330,7 @@ Class Sesion
         sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "\bAS\s+NUMERIC\b", "AS DECIMAL", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "(?<=')\s*\+|\+(?=\s*')", " || ")
-        m = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
+        m = Convertir.Match(sql)
         While m.Success
             Dim argumentos As New List(Of String)
             Dim nivel = 0, desde = m.Index + m.Length, j = desde
@@ -344,7 +345,7 @@ Class Sesion
             argumentos.Add(sql.Substring(desde, j - 1 - desde))
             sql = sql.Substring(0, m.Index) & If(argumentos(0).Trim().StartsWith("VARCHAR", StringComparison.OrdinalIgnoreCase),
                 "DATE_FORMAT(" & argumentos(1) & ", '%d/%m/%Y')", "CAST(" & argumentos(1) & " AS DATETIME)") & sql.Substring(j)
-            m = Regex.Match(sql, "\bCONVERT\s*\(", RegexOptions.IgnoreCase)
+            m = Convertir.Match(sql)
         End While
         Return sql
     End Function
