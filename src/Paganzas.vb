@@ -604,6 +604,8 @@ Public Class Paganzas
                                     miComando.CommandText = sql
                                     miComando.ExecuteNonQuery()
 
+                                    DetFactura.Rows(j)("Importe") = DetFactura.Rows(j)("Importe") - desafe
+
                                     'agrega AplicacionRecibo
                                     sql = ""
                                     sql = "INSERT INTO APLICACIONRECIBOPAGO(CODAPLICACION, CODPAGOAFECTADA, CODPAGANZAS, CODMONEDA, CODTIPOPAGO, " & _

@@ -66,11 +66,11 @@ Public Class PaganzasTests
         Assert.Equal(New Object() {"CASA CENTRAL", "ORDEN DE PAGO Cliente = JUAN PEREZ", CInt(SentAuditoria.eEstado.ANULADO)}, auditado.ItemArray)
     End Sub
 
-    'Aplicar el saldo abierto de un pago a las cuotas.
+    'Aplicar el saldo abierto de un pago a las cuotas, en dos formas de pago: la segunda sigue donde la primera dejó la cuota.
     <Fact> Public Sub Modificar_AplicaElSaldoDelPagoALasCuotas()
         Dim compra = NuevaCompra(1, 1, 1000000, 1000000)
         Dim codigo = Pagar(p, Formas("2.000.000"), vacia)
-        Assert.True(p.Modificar(codigo, 1, 1, 1, 2, "OP-1", "1", "16/12/2026", 0, 1, "1", "1", 1, Formas("1.500.000"), Cuotas(p, compra), vacia, vacia, vacia, vacia, 0, 0))
+        Assert.True(p.Modificar(codigo, 1, 1, 1, 2, "OP-1", "1", "16/12/2026", 0, 1, "1", "1", 1, Formas("600.000", "900.000"), Cuotas(p, compra), vacia, vacia, vacia, vacia, 0, 0))
         Assert.Equal({0D, 500000D}, Saldos(compra))
         Assert.Equal(500000D, CDec(Valor("SELECT SALDO FROM PAGANZAS WHERE CODPAGANZAS = @p0", codigo)))
         Assert.Equal(1500000D, CDec(Valor("SELECT SUM(IMPMONPAGO) FROM APLICACIONRECIBOPAGO WHERE CODPAGANZAS = @p0", codigo)))
