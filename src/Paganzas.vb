@@ -913,7 +913,7 @@ Duplicado:
               " AND CO.CODEMPRESA = @EMPRE  "
 
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -943,7 +943,7 @@ Duplicado:
               " WHERE FA.CODPAGANZAS  = @CODPAGANZAS   " & _
               " GROUP BY CODPAGANZAS, CODCOMPRA, NUMEROCUOTA "
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -1081,7 +1081,7 @@ Duplicado:
 
 
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -1113,7 +1113,7 @@ Duplicado:
               "FROM FACTURAPAGOAFECTADA FA, APLICACIONRECIBOPAGO AP WHERE FA.CODPAGOAFECTADA = AP.CODPAGOAFECTADA AND FA.CODPAGANZAS  = @CODCOBRANZA AND FA.CODEMPRESA = @EMPRE GROUP BY AP.CODAPLICACION, FA.CODCOMPRA, FA.NUMEROCUOTA "
 
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -1864,7 +1864,7 @@ Buscador:
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch sql As Exception
 

@@ -66,6 +66,11 @@ Module Ayuda
         Return t
     End Function
 
+    'La conexión de la última consulta de Paganzas, que cerrar su lector debe cerrar.
+    Function Conexion(ByVal p As Paganzas) As SqlConnection
+        Return GetType(Paganzas).GetField("cnn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(p)
+    End Function
+
     Function Cheques() As DataTable
         Return Tabla("numerocheque,codmoneda,codTipoFP,codbanco,Vencimiento,importe,Beneficiario,cotizacion1,cotizacion2", {"CH-1", 1, 2, 1, "15/01/2027", "1.500.000", "JUAN PEREZ", "1", "1"})
     End Function
