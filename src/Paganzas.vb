@@ -1762,7 +1762,7 @@ Buscador:
             da.Fill(dtFacAfectadas)
 
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1795,7 +1795,7 @@ Buscador:
             da.Fill(dtCuotas)
 
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1839,7 +1839,7 @@ Buscador:
             da.Fill(dtDatosFacturas)
 
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -1869,6 +1869,7 @@ Buscador:
         Catch sql As Exception
 
             MsgBox(sql.ToString)
+            Return Nothing
         End Try
 
         Return dr
