@@ -44,11 +44,10 @@ Public Class Paganzas
         Dim desafe As Decimal
         Dim existe, afectado As Integer
         Dim mon As Integer
-        Dim cant As Long
         Dim moneda As Integer
         Dim co1, importedebito As Decimal
         Dim codpagoafectada As Long
-        Dim deci, CantidadDecimal, cantidadelemento, i, j, contI As Integer
+        Dim deci, CantidadDecimal, cantidadelemento, j, contI As Integer
         Dim cotizacionhoy1pag, cotizacionhoy2pag As String
 
         Dim vuel As String
@@ -59,7 +58,6 @@ Public Class Paganzas
             'agregando  Encabezado 
             cantidadelemento = 0
             deci = 0
-            i = 0
             j = 0
 
 
@@ -222,10 +220,6 @@ Public Class Paganzas
                                         End If
                                     End If
 
-                                    Dim variable7 As String = detFormaPago.Rows(contI)("CodMoneda")
-                                    Dim variable6 As String = DetFactura.Rows(j)("CodMoneda")
-                                    Dim variable5 As String = (impafecta)
-                                    Dim variable4 As String = (desafe)
                                     Dim variable1 As String = impafecta
                                     Dim variable2 As String = desafe
                                     variable1 = variable1.Replace(".", "")
@@ -283,7 +277,6 @@ Public Class Paganzas
 
                 If DetCheque.Rows.Count > 0 Then
 
-                    cant = 1
                     For mon = 0 To DetCheque.Rows.Count - 1
                         Dim tagdata As String
                         Dim causa As String
@@ -354,7 +347,7 @@ Public Class Paganzas
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "PAGANZASEliminar")
         miComando.Connection = cnn
         miComando.Transaction = myTrans
-        Dim valorDebito, CotizacionMDebito, valorDebitoMonedaPrin As Decimal
+        Dim valorDebito, CotizacionMDebito As Decimal
         Dim varImporteDebito As String
         Dim Descripcion As Integer
 
@@ -363,7 +356,6 @@ Public Class Paganzas
                 For Descripcion = 0 To DetFactura.Rows.Count - 1
                     valorDebito = DetFactura.Rows(Descripcion)("Importe")
                     CotizacionMDebito = DetFactura.Rows(Descripcion)("CotizacionDebito")
-                    valorDebitoMonedaPrin = DetFactura.Rows(Descripcion)("Importe")
                     varImporteDebito = valorDebito
                     varImporteDebito = varImporteDebito.Replace(".", "")
                     varImporteDebito = varImporteDebito.Replace(",", ".")
@@ -462,7 +454,7 @@ Public Class Paganzas
         Dim existe As Integer
         Dim cotizacion1pag, cotizacion2pag, co1, importedebito, debito As Decimal
         Dim codpagoafectada As Long
-        Dim deci, CantidadDecimal, varcantidaddecimales, cantidadelemento, i, j As Integer
+        Dim deci, CantidadDecimal, varcantidaddecimales, cantidadelemento, j As Integer
         Dim cotizacionhoy1pag, cotizacionhoy2pag, cotizacionhoy1recibo, cotizacionhoy2recibo As String
         Dim varImporteDebito As String
 
@@ -473,7 +465,6 @@ Public Class Paganzas
             'agregando  Encabezado 
             cantidadelemento = 0
             deci = 0
-            i = 0
             j = 0
 
             If detFormaCobro.Rows.Count > 0 Then
@@ -1138,10 +1129,9 @@ Duplicado:
         Dim tipafec, tipo As Integer
         Dim existe As Integer
         Dim mon, intprec As Integer
-        Dim cant As Long
         Dim co1, importedebito As Decimal
         Dim codpagoafectada As Long
-        Dim deci, CantidadDecimal, cantidadelemento, i, j As Integer
+        Dim deci, CantidadDecimal, cantidadelemento, j As Integer
         Dim tagdata As String
         Dim causa As String
         Dim causa2 As String
@@ -1154,7 +1144,6 @@ Duplicado:
             impRecibo = ImporteRecibo
             cantidadelemento = 0
             deci = 0
-            i = 0
             j = 0
             If TipoPago = 0 Then
                 tagdata = ImporteRecibo
@@ -1287,9 +1276,6 @@ Duplicado:
                                     End If
                                 End If
 
-                                Dim variable1 As String = DetFactura.Rows(j)("CodMoneda")
-                                Dim variable4 As String = impafecta
-                                Dim variable5 As String = affe
                                 Dim variable2 As String = impafecta
                                 Dim variable3 As String = affe
                                 variable2 = variable2.Replace(".", "")
@@ -1345,7 +1331,6 @@ Duplicado:
                 'cargra el detalle de cheque
                 If DetCheque.Rows.Count > 0 Then
 
-                    cant = 1
                     For mon = 0 To DetCheque.Rows.Count - 1
 
                         tagdata = DetCheque.Rows(mon)("importe")
@@ -1448,9 +1433,8 @@ Duplicado:
         Dim afe, desafe As Decimal
         Dim existe, existeRecibo As Integer
         Dim moneda As Integer
-        Dim descripcion As String
         Dim cotizacion1pag, cotizacion2pag, co1, importedebito, debito As Decimal
-        Dim deci, CantidadDecimal, cantidadelemento, i, j As Integer
+        Dim deci, CantidadDecimal, cantidadelemento, j As Integer
         Dim varImporteDebito As String
 
 
@@ -1461,7 +1445,6 @@ Duplicado:
             'agregando  Encabezado 
             cantidadelemento = 0
             deci = 0
-            i = 0
             j = 0
 
             If detFormaCobro.Rows.Count > 0 Then
@@ -1621,7 +1604,6 @@ Buscador:
                                 End If
 
                             End If
-                            descripcion = DetFactura.Rows(j)("CodMoneda")
 
                             varImporteDebito = desafecta
                             varImporte = afe
