@@ -43,14 +43,14 @@ Public Class Paganzas
         Dim cot, debitomr As Decimal
         Dim desafe As Decimal
         Dim existe, afectado As Integer
-        Dim mon As Integer
+        Dim k As Integer
         Dim moneda As Integer
         Dim co1, importedebito As Decimal
         Dim codpagoafectada As Long
         Dim deci, CantidadDecimal, cantidadelemento, j, contI As Integer
         Dim cotizacionhoy1pag, cotizacionhoy2pag As String
 
-        Dim vuel As String
+        Dim varImporte As String
         If codigo = 0 Then
             codigo = 1
         End If
@@ -64,7 +64,7 @@ Public Class Paganzas
             If detFormaPago.Rows.Count > 0 Then
                 For contI = 0 To detFormaPago.Rows.Count - 1
 
-                    vuel = detFormaPago.Rows(contI)("importe")
+                    varImporte = detFormaPago.Rows(contI)("importe")
 
                     sql = "select isnull(CODPAGANZAS,0) as existe from PAGANZAS where CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(contI)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(contI)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
 
@@ -86,8 +86,8 @@ Public Class Paganzas
 
                         dr.Close()
                     End Try
-                    vuel = vuel.Replace(".", "")
-                    vuel = vuel.Replace(",", ".")
+                    varImporte = varImporte.Replace(".", "")
+                    varImporte = varImporte.Replace(",", ".")
                     cotizacionhoy1pag = detFormaPago.Rows(contI)("cotizacion1")
                     cotizacionhoy2pag = detFormaPago.Rows(contI)("cotizacion2")
                     cotizacionhoy1pag = cotizacionhoy1pag.Replace(".", "")
@@ -102,7 +102,7 @@ Public Class Paganzas
                             "FECHAPAGO, COTIZACION1, COTIZACION2, COTIZACION1MR, COTIZACION2MR,  FECGRA, VUELTOMR)" & _
                                     "VALUES(" & codigo & ", " & CodUsuario & ", " & CodEmpresa & ", " & detFormaPago.Rows(contI)("CodTipoPago") & ", " & CodProveedor & ", " & detFormaPago.Rows(contI)("CODMONEDA") & ", " & _
                                             " " & CodSucursal & ", " & CodMoneda & ", " & CodComprobante & ", @NUMCOMPROBANTE, @TOTALDESCUENTO, @TIPPAGO, " & _
-                                            vuel & ", " & vuel & ", @FECHAPAGO, " & "  " & cotizacionhoy1pag & ", " & cotizacionhoy2pag & ", " & _
+                                            varImporte & ", " & varImporte & ", @FECHAPAGO, " & "  " & cotizacionhoy1pag & ", " & cotizacionhoy2pag & ", " & _
                                             "@COTIZACION1MR, @COTIZACION2MR, " & " GETDATE(), @VUELTOMR)"
 
 
@@ -119,7 +119,7 @@ Public Class Paganzas
 
                     Else
                         sql = ""
-                        sql = "UPDATE PAGANZAS SET IMPORTE = IMPORTE + " & vuel & ", SALDO = SALDO + " & vuel & " " & _
+                        sql = "UPDATE PAGANZAS SET IMPORTE = IMPORTE + " & varImporte & ", SALDO = SALDO + " & varImporte & " " & _
                              "WHERE CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(contI)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(contI)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
                         miComando.CommandText = sql
                         miComando.ExecuteNonQuery()
@@ -220,12 +220,12 @@ Public Class Paganzas
                                         End If
                                     End If
 
-                                    Dim variable1 As String = impafecta
-                                    Dim variable2 As String = desafe
-                                    variable1 = variable1.Replace(".", "")
-                                    variable1 = variable1.Replace(",", ".")
-                                    variable2 = variable2.Replace(".", "")
-                                    variable2 = variable2.Replace(",", ".")
+                                    Dim varImpafecta As String = impafecta
+                                    Dim varDesafe As String = desafe
+                                    varImpafecta = varImpafecta.Replace(".", "")
+                                    varImpafecta = varImpafecta.Replace(",", ".")
+                                    varDesafe = varDesafe.Replace(".", "")
+                                    varDesafe = varDesafe.Replace(",", ".")
                                     'CODAFECTADA
                                     sql = ""
                                     sql = "SELECT MAX(CODPAGOAFECTADA)AS MAXAFECTADA FROM FACTURAPAGOAFECTADA "
@@ -249,14 +249,14 @@ Public Class Paganzas
                                     sql = "INSERT INTO FACTURAPAGOAFECTADA(CODPAGOAFECTADA, CODUSUARIO, CODEMPRESA, NUMEROCUOTA, CODCOMPRA, " & _
                                           "CODPAGANZAS, CODTIPOPAGO, CODMONEDA, IMPORTE, FECGRA) VALUES(" & codpagoafectada & ", " & CodUsuario & ", " & _
                                            "" & CodEmpresa & ", " & DetFactura.Rows(j)("Cuota") & ", " & DetFactura.Rows(j)("CodCompra") & " , " & codigo & ", " & " " & _
-                                           "" & detFormaPago.Rows(contI)("CodTipoPago") & ", " & detFormaPago.Rows(contI)("CodMoneda") & ", " & variable1 & ", Getdate())"
+                                           "" & detFormaPago.Rows(contI)("CodTipoPago") & ", " & detFormaPago.Rows(contI)("CodMoneda") & ", " & varImpafecta & ", Getdate())"
 
                                     miComando.CommandText = sql
                                     miComando.ExecuteNonQuery()
 
 
                                     sql = ""
-                                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & variable2 & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
+                                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & varDesafe & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
                                     miComando.CommandText = sql
                                     miComando.ExecuteNonQuery()
 
@@ -277,33 +277,33 @@ Public Class Paganzas
 
                 If DetCheque.Rows.Count > 0 Then
 
-                    For mon = 0 To DetCheque.Rows.Count - 1
-                        Dim tagdata As String
-                        Dim causa As String
-                        Dim causa2 As String
+                    For k = 0 To DetCheque.Rows.Count - 1
+                        Dim varMonto As String
+                        Dim cotizacion1 As String
+                        Dim cotizacion2 As String
 
-                        tagdata = DetCheque.Rows(mon)("importe")
+                        varMonto = DetCheque.Rows(k)("importe")
 
-                        tagdata = tagdata.Replace(".", "")
-                        tagdata = tagdata.Replace(",", ".")
-                        causa = DetCheque.Rows(mon)("cotizacion1")
-                        causa2 = DetCheque.Rows(mon)("cotizacion2")
+                        varMonto = varMonto.Replace(".", "")
+                        varMonto = varMonto.Replace(",", ".")
+                        cotizacion1 = DetCheque.Rows(k)("cotizacion1")
+                        cotizacion2 = DetCheque.Rows(k)("cotizacion2")
                         sql = ""
                         sql = "INSERT INTO CHEQUEEMITIDO(CODEMPRESA, NUMEROCHEQUE, CODUSUARIO, CODMONEDA, " & _
                               " CODSUCURSAL, CODPAGANZAS, PAG_CODMONEDA, CODTIPOPAGO, CODBANCO, " & _
                               " FECHAVCTO, IMPORTE, BENEFICIARIO, COTIZACION1, COTIZACION2, " & _
                               " FECGRA) " & _
                                    " VALUES (" & CodEmpresa & ", @NUMEROCHEQUE," & CodUsuario & " , " & " " & CodMoneda & ", " & _
-                                   CodSucursal & ", " & codigo & ", " & DetCheque.Rows(mon)("codmoneda") & " , " & _
-                                   " " & " " & DetCheque.Rows(mon)("codTipoFP") & ", " & " " & DetCheque.Rows(mon)("codbanco") & ", @VENCIMIENTO, " & _
-                                    tagdata & ", @BENEFICIARIO, @COTIZACION1, @COTIZACION2, " & _
+                                   CodSucursal & ", " & codigo & ", " & DetCheque.Rows(k)("codmoneda") & " , " & _
+                                   " " & " " & DetCheque.Rows(k)("codTipoFP") & ", " & " " & DetCheque.Rows(k)("codbanco") & ", @VENCIMIENTO, " & _
+                                    varMonto & ", @BENEFICIARIO, @COTIZACION1, @COTIZACION2, " & _
                                            " GETDATE() )"
                         miComando.CommandText = sql
-                        miComando.Parameters.AddWithValue("@NUMEROCHEQUE", DetCheque.Rows(mon)("numerocheque"))
-                        miComando.Parameters.AddWithValue("@VENCIMIENTO", DetCheque.Rows(mon)("Vencimiento"))
-                        miComando.Parameters.AddWithValue("@BENEFICIARIO", DetCheque.Rows(mon)("Beneficiario"))
-                        miComando.Parameters.AddWithValue("@COTIZACION1", If(sentfuncion2.Reemplazar(causa, ",", "."), ""))
-                        miComando.Parameters.AddWithValue("@COTIZACION2", If(sentfuncion2.Reemplazar(causa2, ",", "."), ""))
+                        miComando.Parameters.AddWithValue("@NUMEROCHEQUE", DetCheque.Rows(k)("numerocheque"))
+                        miComando.Parameters.AddWithValue("@VENCIMIENTO", DetCheque.Rows(k)("Vencimiento"))
+                        miComando.Parameters.AddWithValue("@BENEFICIARIO", DetCheque.Rows(k)("Beneficiario"))
+                        miComando.Parameters.AddWithValue("@COTIZACION1", If(sentfuncion2.Reemplazar(cotizacion1, ",", "."), ""))
+                        miComando.Parameters.AddWithValue("@COTIZACION2", If(sentfuncion2.Reemplazar(cotizacion2, ",", "."), ""))
                         miComando.ExecuteNonQuery()
                         miComando.Parameters.Clear()
 
@@ -1124,18 +1124,18 @@ Duplicado:
         Dim CantidadDecimaMON As Integer
         Dim CODMON As Long
         Dim Cuota2 As Long
-        Dim saldofc, cot, affe As Decimal
-        Dim tipopag As Long
-        Dim tipafec, tipo As Integer
+        Dim saldofc, cot, desafe As Decimal
+        Dim CodigoPago As Long
+        Dim moneda, contI As Integer
         Dim existe As Integer
-        Dim mon, intprec As Integer
+        Dim k, afectado As Integer
         Dim co1, importedebito As Decimal
         Dim codpagoafectada As Long
         Dim deci, CantidadDecimal, cantidadelemento, j As Integer
-        Dim tagdata As String
-        Dim causa As String
-        Dim causa2 As String
-        Dim teri As String
+        Dim varMonto As String
+        Dim cotizacion1 As String
+        Dim cotizacion2 As String
+        Dim varImporte As String
         If codigo = 0 Then
             codigo = 1
         End If
@@ -1146,18 +1146,18 @@ Duplicado:
             deci = 0
             j = 0
             If TipoPago = 0 Then
-                tagdata = ImporteRecibo
+                varMonto = ImporteRecibo
             Else
-                tagdata = 0
+                varMonto = 0
             End If
 
             If detFormaPago.Rows.Count > 0 Then
-                For tipo = 0 To detFormaPago.Rows.Count - 1
+                For contI = 0 To detFormaPago.Rows.Count - 1
 
-                    teri = detFormaPago.Rows(tipo)("importe")
+                    varImporte = detFormaPago.Rows(contI)("importe")
 
-                    tipafec = detFormaPago.Rows(tipo)("CodMoneda")
-                    sql = "select isnull(CODPAGANZAS,0) as existe from PAGANZAS where CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(tipo)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(tipo)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
+                    moneda = detFormaPago.Rows(contI)("CodMoneda")
+                    sql = "select isnull(CODPAGANZAS,0) as existe from PAGANZAS where CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(contI)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(contI)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
 
                     miComando.CommandText = sql
                     dr = miComando.ExecuteReader
@@ -1177,22 +1177,22 @@ Duplicado:
 
                         dr.Close()
                     End Try
-                    tipopag = detFormaPago.Rows(tipo)("CodTipoPago")
-                    teri = teri.Replace(".", "")
-                    teri = teri.Replace(",", ".")
-                    causa = detFormaPago.Rows(tipo)("cotizacion1")
-                    causa2 = detFormaPago.Rows(tipo)("cotizacion2")
-                    causa = causa.Replace(".", "")
-                    causa = causa.Replace(",", ".")
-                    causa2 = causa2.Replace(".", "")
-                    causa2 = causa2.Replace(",", ".")
+                    CodigoPago = detFormaPago.Rows(contI)("CodTipoPago")
+                    varImporte = varImporte.Replace(".", "")
+                    varImporte = varImporte.Replace(",", ".")
+                    cotizacion1 = detFormaPago.Rows(contI)("cotizacion1")
+                    cotizacion2 = detFormaPago.Rows(contI)("cotizacion2")
+                    cotizacion1 = cotizacion1.Replace(".", "")
+                    cotizacion1 = cotizacion1.Replace(",", ".")
+                    cotizacion2 = cotizacion2.Replace(".", "")
+                    cotizacion2 = cotizacion2.Replace(",", ".")
                     If existe = 0 Then
                         sql = ""
                         sql = "INSERT INTO PAGANZAS(CODPAGANZAS, CODUSUARIO, CODEMPRESA, CODTIPOPAGO, CODPROVEEDOR, MON_CODMONEDA, " & _
                         "CODSUCURSAL, CODMONEDA, CODCOMPROBANTE, NUMCOMPROBANTE,  TOTALDESCUENTO, TIPPAGO, IMPORTE, SALDO, " & _
-                        "FECHAPAGO, COTIZACION1, COTIZACION2, COTIZACION1MR, COTIZACION2MR,  FECGRA, VUELTOMR,IMPORTERECIBO, SALDORECIBO, FECHAPROCESO)VALUES(" & codigo & ", " & CodUsuario & ", " & CodEmpresa & ", " & detFormaPago.Rows(tipo)("CodTipoPago") & ", " & CodProveedor & ", " & detFormaPago.Rows(tipo)("CODMONEDA") & ", " & _
+                        "FECHAPAGO, COTIZACION1, COTIZACION2, COTIZACION1MR, COTIZACION2MR,  FECGRA, VUELTOMR,IMPORTERECIBO, SALDORECIBO, FECHAPROCESO)VALUES(" & codigo & ", " & CodUsuario & ", " & CodEmpresa & ", " & detFormaPago.Rows(contI)("CodTipoPago") & ", " & CodProveedor & ", " & detFormaPago.Rows(contI)("CODMONEDA") & ", " & _
                                             " " & CodSucursal & ", " & CodMoneda & ", " & CodComprobante & ", @NUMCOMPROBANTE, @TOTALDESCUENTO, @TIPPAGO, " & _
-                                            teri & ", " & teri & ", @FECHAPAGO, " & "  " & causa & ", " & causa2 & ", " & _
+                                            varImporte & ", " & varImporte & ", @FECHAPAGO, " & "  " & cotizacion1 & ", " & cotizacion2 & ", " & _
                                             "@COTIZACION1MR, @COTIZACION2MR, " & " GETDATE(), @VUELTOMR, @IMPORTERECIBO, @SALDORECIBO, @FECHAPAGO)"
 
                         miComando.CommandText = sql
@@ -1204,19 +1204,19 @@ Duplicado:
                         miComando.Parameters.AddWithValue("@COTIZACION2MR", If(Cotizacion2MR, ""))
                         miComando.Parameters.AddWithValue("@VUELTOMR", If(Vuelto, ""))
                         miComando.Parameters.AddWithValue("@IMPORTERECIBO", If(ImporteRecibo, ""))
-                        miComando.Parameters.AddWithValue("@SALDORECIBO", If(tagdata, ""))
+                        miComando.Parameters.AddWithValue("@SALDORECIBO", If(varMonto, ""))
                         miComando.ExecuteNonQuery()
                         miComando.Parameters.Clear()
 
                     Else
                         sql = ""
-                        sql = "UPDATE PAGANZAS SET IMPORTE = IMPORTE + " & teri & ", SALDO = SALDO + " & teri & " " & _
-                             "WHERE CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(tipo)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(tipo)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
+                        sql = "UPDATE PAGANZAS SET IMPORTE = IMPORTE + " & varImporte & ", SALDO = SALDO + " & varImporte & " " & _
+                             "WHERE CODPAGANZAS = " & codigo & " and MON_CODMONEDA = " & detFormaPago.Rows(contI)("CodMoneda") & " and CODTIPOPAGO = " & detFormaPago.Rows(contI)("CodTipoPago") & " AND CODEMPRESA = " & CodEmpresa & ""
                         miComando.CommandText = sql
                         miComando.ExecuteNonQuery()
                     End If
 
-                    CantidadDecimal = detFormaPago.Rows(tipo)("DecimalMonedaPrincipal")
+                    CantidadDecimal = detFormaPago.Rows(contI)("DecimalMonedaPrincipal")
                 Next
 
                 'SALDO FC POR CADA COBRANZA AGREGADA
@@ -1261,27 +1261,27 @@ Duplicado:
 
                                     If impafecta <= impRecibo Then
                                         impRecibo = impRecibo - impafecta
-                                        intprec = 1
+                                        afectado = 1
                                     End If
 
 
                                 End If
 
-                                affe = impafecta
+                                desafe = impafecta
 
-                                If intprec = 1 Then
-                                    If importedebito < affe Then
-                                        affe = importedebito
+                                If afectado = 1 Then
+                                    If importedebito < desafe Then
+                                        desafe = importedebito
                                         impafecta = importedebito
                                     End If
                                 End If
 
-                                Dim variable2 As String = impafecta
-                                Dim variable3 As String = affe
-                                variable2 = variable2.Replace(".", "")
-                                variable2 = variable2.Replace(",", ".")
-                                variable3 = variable3.Replace(".", "")
-                                variable3 = variable3.Replace(",", ".")
+                                Dim varImpafecta As String = impafecta
+                                Dim varDesafe As String = desafe
+                                varImpafecta = varImpafecta.Replace(".", "")
+                                varImpafecta = varImpafecta.Replace(",", ".")
+                                varDesafe = varDesafe.Replace(".", "")
+                                varDesafe = varDesafe.Replace(",", ".")
 
                                 sql = ""
                                 sql = "SELECT MAX(CODPAGOAFECTADA)AS MAXAFECTADA FROM FACTURAPAGOAFECTADA "
@@ -1305,18 +1305,18 @@ Duplicado:
                                 sql = "INSERT INTO FACTURAPAGOAFECTADA(CODPAGOAFECTADA, CODUSUARIO, CODEMPRESA, NUMEROCUOTA, CODCOMPRA, " & _
                                       "CODPAGANZAS, CODTIPOPAGO, CODMONEDA, IMPORTE, FECGRA) VALUES(" & codpagoafectada & ", " & CodUsuario & ", " & _
                                        "" & CodEmpresa & ", " & DetFactura.Rows(j)("Cuota") & ", " & DetFactura.Rows(j)("CodCompra") & " , " & codigo & ", " & " " & _
-                                       "" & tipopag & ", " & tipafec & ", " & variable2 & ", Getdate())"
+                                       "" & CodigoPago & ", " & moneda & ", " & varImpafecta & ", Getdate())"
 
                                 miComando.CommandText = sql
                                 miComando.ExecuteNonQuery()
 
 
                                 sql = ""
-                                sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & variable3 & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
+                                sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & varDesafe & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
                                 miComando.CommandText = sql
                                 miComando.ExecuteNonQuery()
 
-                                DetFactura.Rows(j)("Importe") = DetFactura.Rows(j)("Importe") - affe
+                                DetFactura.Rows(j)("Importe") = DetFactura.Rows(j)("Importe") - desafe
 
                             End If
                         Else
@@ -1331,30 +1331,30 @@ Duplicado:
                 'cargra el detalle de cheque
                 If DetCheque.Rows.Count > 0 Then
 
-                    For mon = 0 To DetCheque.Rows.Count - 1
+                    For k = 0 To DetCheque.Rows.Count - 1
 
-                        tagdata = DetCheque.Rows(mon)("importe")
+                        varMonto = DetCheque.Rows(k)("importe")
 
-                        tagdata = tagdata.Replace(".", "")
-                        tagdata = tagdata.Replace(",", ".")
-                        causa = DetCheque.Rows(mon)("cotizacion1")
-                        causa2 = DetCheque.Rows(mon)("cotizacion2")
+                        varMonto = varMonto.Replace(".", "")
+                        varMonto = varMonto.Replace(",", ".")
+                        cotizacion1 = DetCheque.Rows(k)("cotizacion1")
+                        cotizacion2 = DetCheque.Rows(k)("cotizacion2")
                         sql = ""
                         sql = "INSERT INTO CHEQUEEMITIDO(CODEMPRESA, NUMEROCHEQUE, CODUSUARIO, CODMONEDA, " & _
                       " CODSUCURSAL, CODPAGANZAS, PAG_CODMONEDA, CODTIPOPAGO, CODBANCO, " & _
                       " FECHAVCTO, IMPORTE, BENEFICIARIO, COTIZACION1, COTIZACION2, " & _
                       " FECGRA) " & _
                            " VALUES (" & CodEmpresa & ", @NUMEROCHEQUE," & CodUsuario & " , " & " " & CodMoneda & ", " & _
-                           CodSucursal & ", " & codigo & ", " & DetCheque.Rows(mon)("codmoneda") & " , " & _
-                           " " & " " & DetCheque.Rows(mon)("codTipoFP") & ", " & " " & DetCheque.Rows(mon)("codbanco") & ", @VENCIMIENTO, " & _
-                            tagdata & ", @BENEFICIARIO, @COTIZACION1, @COTIZACION2, " & _
+                           CodSucursal & ", " & codigo & ", " & DetCheque.Rows(k)("codmoneda") & " , " & _
+                           " " & " " & DetCheque.Rows(k)("codTipoFP") & ", " & " " & DetCheque.Rows(k)("codbanco") & ", @VENCIMIENTO, " & _
+                            varMonto & ", @BENEFICIARIO, @COTIZACION1, @COTIZACION2, " & _
                                    " GETDATE() )"
                         miComando.CommandText = sql
-                        miComando.Parameters.AddWithValue("@NUMEROCHEQUE", DetCheque.Rows(mon)("numerocheque"))
-                        miComando.Parameters.AddWithValue("@VENCIMIENTO", DetCheque.Rows(mon)("Vencimiento"))
-                        miComando.Parameters.AddWithValue("@BENEFICIARIO", DetCheque.Rows(mon)("Beneficiario"))
-                        miComando.Parameters.AddWithValue("@COTIZACION1", If(sentfuncion2.Reemplazar(causa, ",", "."), ""))
-                        miComando.Parameters.AddWithValue("@COTIZACION2", If(sentfuncion2.Reemplazar(causa2, ",", "."), ""))
+                        miComando.Parameters.AddWithValue("@NUMEROCHEQUE", DetCheque.Rows(k)("numerocheque"))
+                        miComando.Parameters.AddWithValue("@VENCIMIENTO", DetCheque.Rows(k)("Vencimiento"))
+                        miComando.Parameters.AddWithValue("@BENEFICIARIO", DetCheque.Rows(k)("Beneficiario"))
+                        miComando.Parameters.AddWithValue("@COTIZACION1", If(sentfuncion2.Reemplazar(cotizacion1, ",", "."), ""))
+                        miComando.Parameters.AddWithValue("@COTIZACION2", If(sentfuncion2.Reemplazar(cotizacion2, ",", "."), ""))
                         miComando.ExecuteNonQuery()
                         miComando.Parameters.Clear()
 
