@@ -349,17 +349,17 @@ Public Class Paganzas
         miComando.Transaction = myTrans
         Dim valorDebito, CotizacionMDebito As Decimal
         Dim varImporteDebito As String
-        Dim Descripcion As Integer
+        Dim j As Integer
 
         Try
             If DetFactura.Rows.Count > 0 Then
-                For Descripcion = 0 To DetFactura.Rows.Count - 1
-                    valorDebito = DetFactura.Rows(Descripcion)("Importe")
-                    CotizacionMDebito = DetFactura.Rows(Descripcion)("CotizacionDebito")
+                For j = 0 To DetFactura.Rows.Count - 1
+                    valorDebito = DetFactura.Rows(j)("Importe")
+                    CotizacionMDebito = DetFactura.Rows(j)("CotizacionDebito")
                     varImporteDebito = valorDebito
                     varImporteDebito = varImporteDebito.Replace(".", "")
                     varImporteDebito = varImporteDebito.Replace(",", ".")
-                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA+ " & varImporteDebito & " WHERE CODCOMPRA = " & DetFactura.Rows(Descripcion)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(Descripcion)("Cuota") & ""
+                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA+ " & varImporteDebito & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("CodCompra") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
                     miComando.CommandText = sql
                     miComando.ExecuteNonQuery()
 
@@ -691,14 +691,14 @@ Duplicado:
         Dim DtAplicada As DataTable
         Dim CantidadCobranzas As Integer
         Dim Fila As DataRow
-        Dim Codigo2 As Integer
+        Dim CodigoAplica As Integer
         Dim ImporteDebito As Decimal
-        Dim Descripcion As Integer
+        Dim j As Integer
         Dim varImporte As String
         Try
             Dim CodigoAfectada As Long
-            Dim TipoAfectado As Integer
-            Dim ValorCodEmpresaDetAfec As Long
+            Dim i As Integer
+            Dim TipoAfectado As Long
             codigoverificacion = DetFactura.Rows(0)("CodAplicada")
             sql = ""
             sql = "select * from APLICACIONRECIBOPAGO where CODAPLICACION = " & codigoverificacion & ""
@@ -741,14 +741,14 @@ Duplicado:
             Loop
             dr.Close()
             If DetFactura.Rows.Count > 0 Then
-                For Descripcion = 0 To DetFactura.Rows.Count - 1
-                    Codigo2 = DetFactura.Rows(Descripcion)("Codaplica")
-                    ImporteDebito = DetFactura.Rows(Descripcion)("Importe")
+                For j = 0 To DetFactura.Rows.Count - 1
+                    CodigoAplica = DetFactura.Rows(j)("Codaplica")
+                    ImporteDebito = DetFactura.Rows(j)("Importe")
                     varImporte = ImporteDebito
                     varImporte = varImporte.Replace(".", "")
                     varImporte = varImporte.Replace(",", ".")
-                    If Codigo2 = codigoverificacion Then
-                        sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA+ " & varImporte & " WHERE CODCOMPRA = " & DetFactura.Rows(Descripcion)("Codventa") & " AND NUMEROCUOTA = " & DetFactura.Rows(Descripcion)("Cuota") & ""
+                    If CodigoAplica = codigoverificacion Then
+                        sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA+ " & varImporte & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("Codventa") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
                         miComando.CommandText = sql
                         miComando.ExecuteNonQuery()
                     End If
@@ -764,10 +764,10 @@ Duplicado:
 
 
             If DtAplicada.Rows.Count > 0 Then
-                For TipoAfectado = 0 To DtAplicada.Rows.Count - 1
-                    CodigoAfectada = DtAplicada.Rows(TipoAfectado)("Codafectada")
-                    ValorCodEmpresaDetAfec = DtAplicada.Rows(TipoAfectado)("TipoAfectado")
-                    varImporte = DtAplicada.Rows(TipoAfectado)("ImporteMonedaCobro")
+                For i = 0 To DtAplicada.Rows.Count - 1
+                    CodigoAfectada = DtAplicada.Rows(i)("Codafectada")
+                    TipoAfectado = DtAplicada.Rows(i)("TipoAfectado")
+                    varImporte = DtAplicada.Rows(i)("ImporteMonedaCobro")
                     varImporte = varImporte.Replace(".", "")
                     varImporte = varImporte.Replace(",", ".")
 
@@ -778,7 +778,7 @@ Duplicado:
 
                     sql = ""
                     sql = "UPDATE PAGANZAS SET SALDORECIBO = SALDORECIBO + " & varImporte & " " & _
-                         "WHERE CODPAGANZAS = " & DtAplicada.Rows(TipoAfectado)("CodCobranza") & " and  CODEMPRESA = " & CodEmpresa & ""
+                         "WHERE CODPAGANZAS = " & DtAplicada.Rows(i)("CodCobranza") & " and  CODEMPRESA = " & CodEmpresa & ""
                     miComando.CommandText = sql
                     miComando.ExecuteNonQuery()
 
