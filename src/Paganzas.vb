@@ -317,8 +317,8 @@ Public Class Paganzas
             miTrans.Commit()
 
             Return codigo
-        Catch sql As Exception
-            MsgBox(sql.Message)
+        Catch excepcion As Exception
+            MsgBox(excepcion.Message)
             Try
                 miTrans.Rollback("GeneraPago")
             Catch ex As SqlException ' ni idea que tipo de excepción puede dar aquíS
@@ -327,7 +327,7 @@ Public Class Paganzas
                     Return 0
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & sql.Message)
+            MsgBox("Error" & vbCrLf & excepcion.Message)
             Return 0
         Finally
 
@@ -393,7 +393,7 @@ Public Class Paganzas
             myTrans.Commit()
             Return True
 
-        Catch sql As Exception
+        Catch excepcion As Exception
             Try
                 myTrans.Rollback("PAGANZASEliminar")
             Catch ex As SqlException
@@ -629,7 +629,7 @@ Duplicado:
 
             Return True
 
-        Catch sql As Exception
+        Catch excepcion As Exception
 
             Try
                 miTrans.Rollback("GeneraCobro")
@@ -639,7 +639,7 @@ Duplicado:
                     Return False
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & sql.Message)
+            MsgBox("Error" & vbCrLf & excepcion.Message)
             Return False
 
         Finally
@@ -789,7 +789,7 @@ Duplicado:
             myTrans.Commit()
             Return True
 
-        Catch sql As Exception
+        Catch excepcion As Exception
             Try
                 myTrans.Rollback("PaganzasEliminar")
             Catch ex As SqlException
@@ -799,7 +799,7 @@ Duplicado:
                     Return False
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & sql.Message)
+            MsgBox("Error" & vbCrLf & excepcion.Message)
             Return False
         Finally
             cnn.Close()
@@ -1370,8 +1370,8 @@ Duplicado:
             auditoria.InsertarMovimiento("Pagos a Proveedores", sentfuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CodSucursal, CodEmpresa), sentfuncion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", CodComprobante, CodEmpresa) & " Proveedor = " & sentfuncion.Descripcion_Tabla("RTRIM(NOMBRE)+' '+RTRIM(APELLIDO)", "PROVEEDOR", "CODPROVEEDOR", CodProveedor, CodEmpresa) & " Tipo Recibo = " & TipoPago, NumComprobante, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", CodMoneda, CodEmpresa), Cotizacion1MR, Cotizacion2MR, FECHAPAGO, FECHAPAGO, "", ImporteRecibo, DetFactura.Rows.Count, eEstado.ACTIVO, eTipoRecibo.RECIBO, False, CodUsuario, CodEmpresa, miComando)
             miTrans.Commit()
             Return codigo
-        Catch sql As Exception
-            MsgBox(sql.Message)
+        Catch excepcion As Exception
+            MsgBox(excepcion.Message)
             Try
                 miTrans.Rollback("GeneraPago")
             Catch ex As SqlException ' ni idea que tipo de excepción puede dar aquíS
@@ -1380,7 +1380,7 @@ Duplicado:
                     Return 0
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & sql.Message)
+            MsgBox("Error" & vbCrLf & excepcion.Message)
             Return 0
         Finally
 
@@ -1677,7 +1677,7 @@ Buscador:
 
             Return True
 
-        Catch sql As Exception
+        Catch excepcion As Exception
 
             Try
                 miTrans.Rollback("GeneraCobro")
@@ -1687,7 +1687,7 @@ Buscador:
                     Return False
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & sql.Message)
+            MsgBox("Error" & vbCrLf & excepcion.Message)
             Return False
 
         Finally
@@ -1848,9 +1848,9 @@ Buscador:
             cmd = New SqlCommand(sql, cnn)
             dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Catch sql As Exception
+        Catch excepcion As Exception
 
-            MsgBox(sql.ToString)
+            MsgBox(excepcion.ToString)
             Return Nothing
         End Try
 
