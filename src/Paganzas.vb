@@ -13,10 +13,7 @@ Public Class Paganzas
     Dim cnn As SqlConnection
     Dim myTrans As SqlTransaction
     Dim ser As New BD.ABD
-    Dim strFecha As String
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
 
-    Dim fecha, b As DateTime
     Dim dtFacAfectadas As New DataTable("DESCRIPCION")
     Dim dtCuotas As New DataTable("CUOTAS")
     Dim dtDatosFacturas As New DataTable("DATOS")
