@@ -432,7 +432,7 @@ Public Class Paganzas
                        ByVal Vuelto As Decimal) As Boolean
         cnn = New SqlConnection
         Dim miComando As SqlCommand
-        Dim varImporte, var As String
+        Dim varImporte, varDesafe As String
         Dim contI As Integer
         Dim codAplicacion As Long
         Dim miTrans As SqlTransaction
@@ -546,12 +546,12 @@ Public Class Paganzas
 
                                     End If
                                     varImporteDebito = debito
-                                    var = desafe
+                                    varDesafe = desafe
                                     varImporte = afe
                                     varImporteDebito = varImporteDebito.Replace(".", "")
                                     varImporteDebito = varImporteDebito.Replace(",", ".")
-                                    var = var.Replace(".", "")
-                                    var = var.Replace(",", ".")
+                                    varDesafe = varDesafe.Replace(".", "")
+                                    varDesafe = varDesafe.Replace(",", ".")
                                     varImporte = varImporte.Replace(".", "")
                                     varImporte = varImporte.Replace(",", ".")
                                     sql = ""
@@ -588,7 +588,7 @@ Public Class Paganzas
                                     miComando.ExecuteNonQuery()
 
                                     sql = ""
-                                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & var & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("Codventa") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
+                                    sql = "UPDATE FACTURAPAGAR SET SALDOCUOTA = SALDOCUOTA- " & varDesafe & " WHERE CODCOMPRA = " & DetFactura.Rows(j)("Codventa") & " AND NUMEROCUOTA = " & DetFactura.Rows(j)("Cuota") & ""
                                     miComando.CommandText = sql
                                     miComando.ExecuteNonQuery()
 
@@ -1410,7 +1410,7 @@ Duplicado:
                            ByVal canDecimalRecibo As Integer, ByVal vuelto As String) As Boolean
         cnn = New SqlConnection
         Dim miComando As SqlCommand
-        Dim varImporte, var As String
+        Dim varImporte, varDesafecta As String
         Dim contI As Integer
         Dim miTrans As SqlTransaction
         Dim codigo As Long
@@ -1432,7 +1432,6 @@ Duplicado:
         Dim moneda As Integer
         Dim cotizacion1pag, cotizacion2pag, co1, importedebito, debito As Decimal
         Dim deci, CantidadDecimal, cantidadelemento, j As Integer
-        Dim varImporteDebito As String
 
 
         If codigo = 0 Then
@@ -1515,22 +1514,14 @@ Duplicado:
                                     afe = Math.Round(debito / cotizacion1pag, varcantidaddecimales)
 
                                     desafecta = Math.Round(debito / co1, CantidadDecimaMON)
-                                    debito = Math.Round(debito / co1, CantidadDecimaMON)
 
                                     If existe = 1 Then
                                         If importedebito < desafecta Then
                                             desafecta = importedebito
-                                            debito = importedebito
                                         End If
 
                                     End If
-                                    varImporteDebito = debito
-                                    var = desafecta
                                     varImporte = afe
-                                    varImporteDebito = varImporteDebito.Replace(".", "")
-                                    varImporteDebito = varImporteDebito.Replace(",", ".")
-                                    var = var.Replace(".", "")
-                                    var = var.Replace(",", ".")
                                     varImporte = varImporte.Replace(".", "")
                                     varImporte = varImporte.Replace(",", ".")
                                     sql = ""
@@ -1602,13 +1593,12 @@ Buscador:
 
                             End If
 
-                            varImporteDebito = desafecta
                             varImporte = afe
-                            var = desafecta
+                            varDesafecta = desafecta
                             varImporte = varImporte.Replace(".", "")
                             varImporte = varImporte.Replace(",", ".")
-                            var = var.Replace(".", "")
-                            var = var.Replace(",", ".")
+                            varDesafecta = varDesafecta.Replace(".", "")
+                            varDesafecta = varDesafecta.Replace(",", ".")
                             sql = ""
                             sql = "UPDATE PAGANZAS SET SALDORECIBO = SALDORECIBO - " & varImporte & " WHERE CODPAGANZAS = " & CodCobranza & " AND CODEMPRESA = " & CodEmpresa & ""
                             miComando.CommandText = sql
@@ -1637,7 +1627,7 @@ Buscador:
                             sql = "INSERT INTO FACTURAPAGOAFECTADA(CODPAGOAFECTADA, CODPAGANZAS, CODCOMPRA, NUMEROCUOTA, CODMONEDA, CODTIPOPAGO, IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA) " & _
                                   "VALUES(" & codpagoafectada & ", " & CodCobranza & ", " & DetFactura.Rows(j)("Codventa") & ", " & _
                                    "" & DetFactura.Rows(j)("Cuota") & ", " & "" & "" & moneda & ", " & "" & "" & CodigoPago & ", " & _
-                                   "" & var & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
+                                   "" & varDesafecta & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
                             miComando.CommandText = sql
                             miComando.ExecuteNonQuery()
 
@@ -1651,7 +1641,7 @@ Buscador:
                             sql = "INSERT INTO APLICACIONRECIBOPAGO(CODAPLICACION, CODPAGOAFECTADA, CODPAGANZAS, CODMONEDA, CODTIPOPAGO, " & _
                                   "FECHAAPLICACION, TIPOAFECTADO, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, " & _
                                   "COTIZACION1REC, COTIZACION2REC, CODCOMPRA, NUMEROCUOTA, IMPMONPAGO) " & _
-                                  "VALUES(" & codigo & ", " & codpagoafectada & "," & CodCobranza & ", " & "" & "" & moneda & ", " & "" & "" & CodigoPago & ", @FECHAAPLICACION, " & DetFactura.Rows(j)("CodPagare") & ", " & "" & "" & cotizacionhoy1pag & ", " & cotizacionhoy2pag & ", " & CodUsuario & ", " & CodEmpresa & ",  " & cotizacionhoy1recibo & ", " & cotizacionhoy2recibo & ", " & DetFactura.Rows(j)("Codventa") & ", " & DetFactura.Rows(j)("Cuota") & ", " & var & ")"
+                                  "VALUES(" & codigo & ", " & codpagoafectada & "," & CodCobranza & ", " & "" & "" & moneda & ", " & "" & "" & CodigoPago & ", @FECHAAPLICACION, " & DetFactura.Rows(j)("CodPagare") & ", " & "" & "" & cotizacionhoy1pag & ", " & cotizacionhoy2pag & ", " & CodUsuario & ", " & CodEmpresa & ",  " & cotizacionhoy1recibo & ", " & cotizacionhoy2recibo & ", " & DetFactura.Rows(j)("Codventa") & ", " & DetFactura.Rows(j)("Cuota") & ", " & varDesafecta & ")"
                             miComando.CommandText = sql
                             miComando.Parameters.AddWithValue("@FECHAAPLICACION", If(FechaCobro, ""))
                             miComando.ExecuteNonQuery()
