@@ -448,7 +448,7 @@ Public Class Paganzas
         Dim Cuota2 As Long
         Dim saldofc, cot As Decimal
         Dim afe, desafe As Decimal
-        Dim existe As Integer
+        Dim afectado As Integer
         Dim cotizacion1pag, cotizacion2pag, co1, importedebito, debito As Decimal
         Dim codpagoafectada As Long
         Dim deci, CantidadDecimal, varcantidaddecimales, cantidadelemento, j As Integer
@@ -524,7 +524,7 @@ Public Class Paganzas
                                     Else
                                         If debito <= saldofc Then
                                             saldofc = saldofc - debito
-                                            existe = 1
+                                            afectado = 1
                                         End If
                                     End If
 
@@ -537,7 +537,7 @@ Public Class Paganzas
                                     debito = Math.Round(debito / co1, CantidadDecimaMON)
 
 
-                                    If existe = 1 Then
+                                    If afectado = 1 Then
                                         If importedebito < desafe Then
                                             desafe = importedebito
                                             debito = importedebito
@@ -1428,7 +1428,7 @@ Duplicado:
         Dim Cuota2 As Long
         Dim saldofc, cot As Decimal
         Dim afe, desafe As Decimal
-        Dim existe, existeRecibo As Integer
+        Dim afectado, afectadoRecibo As Integer
         Dim moneda As Integer
         Dim cotizacion1pag, cotizacion2pag, co1, importedebito, debito As Decimal
         Dim deci, CantidadDecimal, cantidadelemento, j As Integer
@@ -1504,7 +1504,7 @@ Duplicado:
                                     Else
                                         If debito <= saldofc Then
                                             saldofc = saldofc - debito
-                                            existe = 1
+                                            afectado = 1
 
                                         End If
 
@@ -1515,7 +1515,7 @@ Duplicado:
 
                                     desafecta = Math.Round(debito / co1, CantidadDecimaMON)
 
-                                    If existe = 1 Then
+                                    If afectado = 1 Then
                                         If importedebito < desafecta Then
                                             desafecta = importedebito
                                         End If
@@ -1578,12 +1578,12 @@ Buscador:
                             Else
                                 If desafecta <= saldofc Then
                                     saldofc = saldofc - desafecta
-                                    existeRecibo = 1
+                                    afectadoRecibo = 1
                                 End If
                             End If
 
                             afe = desafecta
-                            If existeRecibo = 1 Then
+                            If afectadoRecibo = 1 Then
                                 If importedebito < afe Then
                                     afe = importedebito
                                     desafecta = importedebito
